@@ -52,7 +52,7 @@ Public Class FormMaterialBrowser
     ''' an entry in _idDic. If the model has no SELTATOR:MAT table, the page stays as it is.
     ''' </summary>
     Private Sub ProcessSelection(rows As RowViewCollection)
-        Dim matTb As DataModel.Table = _modelPlayer.ActiveModel.Tables("SELTATOR:MAT")
+        Dim matTb As Table = _modelPlayer.ActiveModel.Tables("SELTATOR:MAT")
         If matTb IsNot Nothing Then
             Dim first As Boolean = True
             Dim matFirst As MaterialResult = Nothing
@@ -101,7 +101,7 @@ Public Class FormMaterialBrowser
     ''' that differ only in thickness count as the same material.
     ''' </summary>
     Private Function IsTheSameMaterial(firstMat As MaterialResult, secondMat As MaterialResult) As Boolean
-        Dim mdl As DataModel = _modelPlayer.ActiveModel
+        Dim mdl As Model = _modelPlayer.ActiveModel
         If firstMat.[Class] = secondMat.[Class] AndAlso firstMat.IfcMaterial = secondMat.IfcMaterial AndAlso firstMat.FullName = secondMat.FullName AndAlso firstMat.EPDNumber = secondMat.EPDNumber Then
             Return True
         Else
