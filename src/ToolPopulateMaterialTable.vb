@@ -1267,7 +1267,7 @@ Public Class ToolPopulateMaterialTable
 
                 value = cell.Value
 
-                Dim valueInM2 As Double = UnitUtility.ConvertMeasureValue(value.Value, CType(colView.ModelColumn, MeasureValueColumn).Unit, New VolumeUnit(DimensionalUnitName.Milli))
+                Dim valueInM2 As Double = UnitUtility.ConvertMeasureValue(value.Value, CType(colView.ModelColumn, MeasureValueColumn).Unit, New LengthUnit(DimensionalUnitName.Milli))
                 value = New MeasureValue(valueInM2)
                 Return True
 
