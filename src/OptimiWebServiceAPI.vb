@@ -113,6 +113,7 @@ Friend Class OptimiWebServiceAPI
                         Dim jsonFormatter = New DataContractJsonSerializer(GetType(LoginResult))
                         Dim responseStream As IO.Stream = response.GetResponseStream()
                         loginResult = DirectCast(jsonFormatter.ReadObject(responseStream), LoginResult)
+                        response.Close()
                         If Not (loginResult Is Nothing) Then
                             SaveSettings(thisLogin.username, thisLogin.password)
                             ok = True
@@ -139,10 +140,11 @@ Friend Class OptimiWebServiceAPI
             Catch ex As Exception
                 ' Error status codes raise a WebException. A non-blank server body is shown
                 ' together with the code, e.g. "(403): <body>". Otherwise the exception
-                ' message is shown.
+                ' message is shown. 402 and 403 pick their links as above.
                 If TypeOf ex Is Net.WebException AndAlso TypeOf DirectCast(ex, Net.WebException).Response Is Net.HttpWebResponse Then
                     Dim response2 As Net.HttpWebResponse = DirectCast(DirectCast(ex, Net.WebException).Response, Net.HttpWebResponse)
                     responseCode = CInt(DirectCast(response2, System.Net.HttpWebResponse).StatusCode)
+                    errorUrl = If(responseCode = 402, settings.noLicenseUrl, If(responseCode = 403, settings.failedLoginUrl, errorUrl))
 
                     Dim reqStream2 As IO.Stream = response2.GetResponseStream()
                     Dim reader2 As IO.StreamReader = New IO.StreamReader(reqStream2)
@@ -256,6 +258,7 @@ Friend Class OptimiWebServiceAPI
                 Dim responseStream As IO.Stream = response.GetResponseStream()
                 Dim responseStreamReader As IO.StreamReader = New IO.StreamReader(responseStream)
                 returnValue = responseStreamReader.ReadToEnd()
+                response.Close()
                 ok = True
             Else
                 responseCode = CInt(DirectCast(response, System.Net.HttpWebResponse).StatusCode)
@@ -408,11 +411,10 @@ Friend Class OptimiWebServiceAPI
                             Exit While
                         End If
                     End If
-                Else
+                End If
                     If Not (response Is Nothing) Then
                         response.Close()
                     End If
-                End If
 
                 pollCounter += 1
                 If pollCounter > 60 Then

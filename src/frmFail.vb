@@ -21,11 +21,11 @@ Public Class frmFail
         _url = url
 
         llblUrl.Text = message
-        ' Only messages of 45 or more characters get a clickable area, starting at the word
-        ' "access".
+        ' Only messages of 45 or more characters get a clickable area, from the word "access" to
+        ' the end, or the whole message when it lacks the word.
         If llblUrl.Text.Length >= 45 Then
-            Dim index As Integer = message.IndexOf("access", StringComparison.OrdinalIgnoreCase)
-            llblUrl.Links.Add(index, message.Length - 1)
+            Dim index As Integer = Math.Max(0, message.IndexOf("access", StringComparison.OrdinalIgnoreCase))
+            llblUrl.Links.Add(index, message.Length - index)
         End If
 
     End Sub
