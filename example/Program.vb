@@ -1,23 +1,70 @@
 Imports Datacubist.Simplebim.Developer.Core.Settings
+Imports Datacubist.Simplebim.Developer.Desktop.Players
 Imports Datacubist.Simplebim.Developer.Desktop.Workspace
+Imports Datacubist.Simplebim.Editor.Core.Common
+Imports Datacubist.Simplebim.Editor.Desktop.Common
 Imports Seltator.Simplebim.Addon.SeltaDex
 
 ''' <summary>
-''' The host's part. Usage: SeltaDexExample MODELFILE [workspaces]
+''' The host's part. Usage: SeltaDexExample MODELFILE [workspaces] [oneclick [pick ID...]]
+''' or SeltaDexExample --credentials USERNAME PASSWORD
 ''' </summary>
 Public Module Program
 
+    ''' <summary>The add-on's node in the host's add-on settings.</summary>
+    Public ReadOnly AddonGuid As New Guid("3A11B8A6-F440-4770-9D31-33795B8A69CD")
+
     Function Main(args As String()) As Integer
-        If args.Length = 0 Then
-            Console.WriteLine("usage: SeltaDexExample MODELFILE [workspaces]")
+        If args.Length = 3 AndAlso args(0) = "--credentials" Then
+            ' As the host's options page keeps them.
+            Dim node = Settings.GetOrAddAddonSettingsNode("SeltaDex®", AddonGuid)
+            node.SetOrAddValue("Username", args(1))
+            node.SetOrAddValue("Password", args(2), EncryptionType.CurrentUser)
+            Console.WriteLine($"Credentials of {args(1)} kept in {Settings.FilePath}")
+            Return 0
+        ElseIf args.Length = 0 Then
+            Console.WriteLine("usage: SeltaDexExample MODELFILE [workspaces] [oneclick [pick ID...]] | --credentials USERNAME PASSWORD")
             Return 2
         End If
-        Dim view As New ModelView(New ModelFile(args(0), New Cube).Model)
+        Dim file As New ModelFile(args(0), New Cube)
+        Dim view As New ModelView(file.Model)
         Template.Apply(view)
         PrintTable(view.Model.Tables("SELTATOR:MAT"))
         If args.Contains("workspaces") Then PrintWorkspaces()
+        If args.Contains("oneclick") Then
+            Broker.Player = New SingleModelPlayer(view)
+            Using New DialogWatcher()
+                Call New ToolOneClick().Apply(view)
+            End Using
+            PrintGroups(view.Model)
+            For Each id In args.SkipWhile(Function(a) a <> "pick").Skip(1)
+                PrintPick(view, file.Rows(id))
+            Next
+        End If
         Return 0
     End Function
+
+    Sub PrintGroups(model As Model)
+        Console.WriteLine($"Result groups: {model.ObjectGroups.Count}")
+        For Each group In model.ObjectGroups
+            Console.WriteLine($"  {group.Name}: {group.Rows.Count} rows; {String.Join("; ", group.Values.Select(Function(v) $"{v.Key}={v.Value}"))}")
+        Next
+    End Sub
+
+    ''' <summary>Picks the row in the player's 3D view, in each style, and prints what the material window shows.</summary>
+    Sub PrintPick(view As ModelView, row As Row)
+        Dim candidate As RowView = Nothing
+        view.TryGetFilteredInRow(row.Reference, candidate)
+        For Each style As PickDataStyle In [Enum].GetValues(GetType(PickDataStyle))
+            Dim data = Broker.Player.Pick(New RowViewCollection(candidate), style)
+            Console.WriteLine($"Pick {row.Name} ({style}): {data.Caption}")
+            For Each section In data.Sections
+                Console.WriteLine($"  {section.Caption}: {String.Join(", ", section.Items.Select(Function(i) $"{i.Key}={i.Value}"))}")
+            Next
+        Next
+        Dim browser = System.Windows.Forms.Application.OpenForms.OfType(Of FormMaterialBrowser)().LastOrDefault()
+        If browser IsNot Nothing Then Console.WriteLine($"  material window: {browser.Text} | {browser.Url}")
+    End Sub
 
     Sub PrintTable(table As Table)
         Console.WriteLine($"{table.Name} ({table.Key}): {table.Rows.Count} rows")

@@ -223,7 +223,7 @@ Namespace Datacubist.Simplebim.Editor.Core.Common
         End Function
 
         Private Shared Sub Save(node As SettingsNode)
-            Dim others = If(File.Exists(FilePath), File.ReadAllLines(FilePath), {}).Where(Function(l) Not l.StartsWith(node.Name & ControlChars.Tab))
+            Dim others = If(File.Exists(FilePath), File.ReadAllLines(FilePath), {}).Where(Function(l) l.Split(ControlChars.Tab)(0) <> node.Name)
             Directory.CreateDirectory(Path.GetDirectoryName(FilePath))
             File.WriteAllLines(FilePath, others.Concat({node.Name}).Concat(node.Values.Select(Function(v) $"{node.Name}{ControlChars.Tab}{v.Key}{ControlChars.Tab}{v.Value}")))
         End Sub
