@@ -445,7 +445,6 @@ Namespace Datacubist.Simplebim.Developer.Core.DataCube.DataModel.Columns
         [Double] = 3
         [Integer] = 4
         [Boolean] = 5
-        Logical = 6
         Reference = 7
         ReferenceList = 8
         MeasureValue = 9

@@ -160,7 +160,6 @@ Namespace Datacubist.Simplebim.Developer.Core.DataCube.DataModelView
 
     Public Enum AggregationType
         None
-        Sum
     End Enum
 
     Public Class ColumnView
