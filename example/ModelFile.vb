@@ -28,21 +28,22 @@ Public Class ModelFile
         Dim table As Table = Nothing
         Dim cells As New List(Of Tuple(Of Row, String, String))
         For Each record In Records(path)
+            Dim options = ReadOptions(record)
             Select Case record(0)
                 Case "units" ' units; length=Milli; geometry=Default
-                    Dim prefix = Function(name As String) CType([Enum].Parse(GetType(DimensionalUnitName), Options(record)(name), True), DimensionalUnitName)
+                    Dim prefix = Function(name As String) CType([Enum].Parse(GetType(DimensionalUnitName), options(name), True), DimensionalUnitName)
                     Model.Units.LengthUnit = New LengthUnit(prefix("length"))
                     Model.ReferenceGeometry3D.VolumeUnit = New VolumeUnit(prefix("geometry"))
                 Case "table" ' table; key; name[; identities=k,k][; classifications=k,k]; again for more rows
                     cube.Identities.Add(record(1), record(2))
                     table = If(Model.Tables(record(1)), Model.Tables.Add(record(1)))
                     Dim keys As String = Nothing
-                    If Options(record).TryGetValue("identities", keys) Then
+                    If options.TryGetValue("identities", keys) Then
                         For Each key In keys.Split(","c)
                             table.Identities.Add(cube.Identities.Add(key, key))
                         Next
                     End If
-                    If Options(record).TryGetValue("classifications", keys) Then
+                    If options.TryGetValue("classifications", keys) Then
                         For Each key In keys.Split(","c)
                             table.Classifications.Add(cube.Classifications.Add(key, key, String.Empty, False))
                         Next
@@ -52,9 +53,9 @@ Public Class ModelFile
                 Case "row" ' row; id[; column key=value]...
                     Dim row = table.Rows.Add()
                     Rows.Add(record(1), row)
-                    cells.AddRange(Options(record).Select(Function(o) Tuple.Create(row, o.Key, o.Value)))
+                    cells.AddRange(options.Select(Function(o) Tuple.Create(row, o.Key, o.Value)))
                 Case "geometry" ' geometry; row id; box=x,y,z,x,y,z[; surface=x,y,z x,y,z x,y,z | ...]
-                    Rows(record(1)).ReferenceGeometry3D.ActorKeys.Add(Model.ReferenceGeometry3D.Actors.Add(ReadActor(Options(record))))
+                    Rows(record(1)).ReferenceGeometry3D.ActorKeys.Add(Model.ReferenceGeometry3D.Actors.Add(ReadActor(options)))
             End Select
         Next
         ' References may point at rows further down, so cells are filled once every row is there.
@@ -63,7 +64,7 @@ Public Class ModelFile
         Next
     End Sub
 
-    Private Shared Function Options(record As String()) As Dictionary(Of String, String)
+    Private Shared Function ReadOptions(record As String()) As Dictionary(Of String, String)
         Return record.Where(Function(f) f.Contains("=")).ToDictionary(Function(f) f.Substring(0, f.IndexOf("="c)).Trim(), Function(f) f.Substring(f.IndexOf("="c) + 1).Trim())
     End Function
 
