@@ -152,7 +152,7 @@ Public Class ToolOneClick
                 group.Values("Status") = result.Status.ToString()
                 model.ObjectGroups.Add(group)
                 For Each row In rows
-                    ids(row) = result.Details
+                    If Not String.IsNullOrEmpty(result.Details) Then ids(row) = result.Details
                 Next
             End While
         End Using

@@ -82,6 +82,11 @@ Public Class OneClickTests
         Assert.Equal($"http://127.0.0.1:{New Uri(_fixture.Browser().Url).Port}/details?id=M-1001&bearerToken={token}", _fixture.Browser().Url)
         Assert.Equal(32, token.Length)
 
+        ' The steel column's result is ignored and carries no material id.
+        Assert.Equal("SeltaDex Materials : [NO MATERIAL]", pick("C1", PickDataStyle.Grouped).Caption)
+        Assert.Equal("No material details were found.", _fixture.Browser().Text)
+        Assert.Equal("about:blank", _fixture.Browser().Url)
+
         Dim compact = pick("S1", PickDataStyle.Compact)
         Assert.Equal({"Identification", "Measure Values"}, compact.Sections.Select(Function(s) s.Caption))
         Assert.Equal("25 m³", compact.Sections(1).Items("Net Volume"))
