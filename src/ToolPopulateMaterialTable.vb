@@ -599,10 +599,10 @@ Public Class ToolPopulateMaterialTable
 
         Dim containerRow As Row
 
-        ' Building element components are described through the row that contains them. Quantities
-        ' are still read from the component itself.
+        ' Building element components are described through the row that contains them, or through
+        ' themselves when nothing contains them. Quantities are still read from the component itself.
         If instanceRow.Table.Classifications.Contains(_buildingElementComponentClassificationKey) Then
-            containerRow = GetContainerRow(instanceRow)
+            containerRow = If(GetContainerRow(instanceRow), instanceRow)
         Else
             containerRow = instanceRow
         End If
@@ -747,9 +747,9 @@ Public Class ToolPopulateMaterialTable
                 ' Try to read the Real Net Area from the Building Element Part
                 Dim area2 As MeasureValue = Nothing
 
-                If containerRow.Helper.TryGetMeasureValue(_buildingElementPartSlabArea, area2) Then
+                If _buildingElementPartSlabArea IsNot Nothing AndAlso containerRow.Helper.TryGetMeasureValue(_buildingElementPartSlabArea, area2) Then
                     tempRow.Cells.Add(_matColNetAreaCalc.Key, area2)
-                ElseIf containerRow.Helper.TryGetMeasureValue(_buildingElementPartWallArea, area2) Then
+                ElseIf _buildingElementPartWallArea IsNot Nothing AndAlso containerRow.Helper.TryGetMeasureValue(_buildingElementPartWallArea, area2) Then
                     tempRow.Cells.Add(_matColNetAreaCalc.Key, area2)
                 End If
 

@@ -91,6 +91,18 @@ row; B2; IFC4:IfcBeam.PredefinedType=NOTDEFINED; IFC:J:IfcObjectDefinition.HasAs
 "))
         Assert.Equal({"LINTEL", "Beam"}, beams.Select(Function(r) Text(r, "BELONGS_TO_CLASS")))
         Assert.Equal({"LINTEL", "NOTDEFINED"}, beams.Select(Function(r) Text(r, "USED_BY_ROLE")))
+
+        ' A building element part takes the class of the wall that contains it, or its own when none does.
+        Dim parts = MaterialRows(PopulateText("table; IFC4:IfcWall; Wall
+column; DC:COL:ISEXTERNAL; External; Boolean
+row; W; DC:COL:ISEXTERNAL=true
+table; IFC4:IfcBuildingElementPart; Building Element Part; classifications=IFC4:HIERARCHY:IfcBuildingElementComponent
+column; IFC:J:IfcObjectDefinition.HasAssociations; Has Associations; ReferenceList
+column; DC:CONTAINEDBY; Contained By; ReferenceList
+row; P1; IFC:J:IfcObjectDefinition.HasAssociations=@WOOL; DC:CONTAINEDBY=@W
+row; P2; IFC:J:IfcObjectDefinition.HasAssociations=@WOOL
+"))
+        Assert.Equal({"EXTERNAL WALL", "Building Element Part"}, parts.Select(Function(r) Text(r, "BELONGS_TO_CLASS")))
     End Sub
 
     <Fact>
