@@ -84,7 +84,8 @@ Public Class FormMaterialBrowser
                         ' "?id" and the id 42 give "?id=42&bearerToken=", followed by the token.
                         fullUrl = $"{_baseUrl}={id}&bearerToken={_token}"
                         Me.Url = fullUrl
-                        MyBase.Text = matFirst.IfcMaterial
+                        ' Without a SELTATOR:MAT row that names its material, the title stays empty.
+                        MyBase.Text = matFirst?.IfcMaterial
                         Exit For
                     End If
                 Next
@@ -98,11 +99,14 @@ Public Class FormMaterialBrowser
 
     ''' <summary>
     ''' Only class, material name, full name and EPD number are compared. Thickness is not, so rows
-    ''' that differ only in thickness count as the same material.
+    ''' that differ only in thickness count as the same material. A row without class or material
+    ''' name is the same as no other.
     ''' </summary>
     Private Function IsTheSameMaterial(firstMat As MaterialResult, secondMat As MaterialResult) As Boolean
         Dim mdl As Model = _modelPlayer.ActiveModel
-        If firstMat.[Class] = secondMat.[Class] AndAlso firstMat.IfcMaterial = secondMat.IfcMaterial AndAlso firstMat.FullName = secondMat.FullName AndAlso firstMat.EPDNumber = secondMat.EPDNumber Then
+        If firstMat Is Nothing OrElse secondMat Is Nothing Then
+            Return False
+        ElseIf firstMat.[Class] = secondMat.[Class] AndAlso firstMat.IfcMaterial = secondMat.IfcMaterial AndAlso firstMat.FullName = secondMat.FullName AndAlso firstMat.EPDNumber = secondMat.EPDNumber Then
             Return True
         Else
             Return False

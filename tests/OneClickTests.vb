@@ -1,4 +1,5 @@
 Imports System.IO
+Imports Datacubist.Simplebim.Developer.Desktop.Players
 Imports Datacubist.Simplebim.Editor.Core.Common
 Imports Datacubist.Simplebim.Editor.Desktop.Common
 
@@ -90,6 +91,31 @@ Public Class OneClickTests
         Dim compact = pick("S1", PickDataStyle.Compact)
         Assert.Equal({"Identification", "Measure Values"}, compact.Sections.Select(Function(s) s.Caption))
         Assert.Equal("25 m³", compact.Sections(1).Items("Net Volume"))
+    End Sub
+
+    <Fact>
+    Public Sub TheWindowNamesNoMaterialForRowsOfAnotherTableOrWithoutClass()
+        Dim sample = Populate(SamplePath)
+        Dim view As New ModelView(sample.Model)
+        Dim rowView = Function(row As Row)
+                          Dim result As RowView = Nothing
+                          view.TryGetFilteredInRow(row.Reference, result)
+                          Return result
+                      End Function
+        Dim wall = rowView(sample.Rows("W_EXT"))
+        Dim brick = rowView(MaterialRows(sample)(0))
+        Dim wool = rowView(MaterialRows(sample)(1))
+        Dim ids As New Dictionary(Of Row, String) From {{wall.ModelRow, "M-1"}, {brick.ModelRow, "M-2"}}
+        Using browser As New FormMaterialBrowser(New SingleModelPlayer(view), "http://127.0.0.1/details?id", "token", ids)
+            browser.SetRowSelection(New RowViewCollection(wall))
+            Assert.Equal("http://127.0.0.1/details?id=M-1&bearerToken=token", browser.Url)
+            Assert.Equal("", browser.Text)
+
+            wool.ModelRow.Cells.Add("SELTATOR:MAT:BELONGS_TO_CLASS", "")
+            browser.SetRowSelection(New RowViewCollection({brick, wool}))
+            Assert.Equal("about:blank", browser.Url)
+            Assert.Equal("No material details were found.", browser.Text)
+        End Using
     End Sub
 
     <Fact>
