@@ -39,15 +39,17 @@ Public Class MaterialPickSolver
         Dim refValueList As ReferenceValueList = candidate.ModelRow.ReferencedBy
         Dim candidateModel As Model = candidate.ModelRow.Model
         Dim result As New RowViewCollection
+        ' Each call starts from a single object, so a flag cleared by an earlier pick is not kept.
+        _singleObject = True
         If refValueList IsNot Nothing AndAlso refValueList.Count > 0 Then
             For Each refValue As ReferenceValue In refValueList
                 Dim extCandidate As Row = Nothing
                 'Try to get ReferencedBy candidate
                 If refValue.TryGetRow(candidateModel, extCandidate) Then
-                    ' Only rows from the SELTATOR:MAT table that are also filtered in by the
-                    ' current view count as materials. Any match clears the single-object
-                    ' flag.
-                    If extCandidate.Table = refTable.ModelTable AndAlso candidate.Table.ModelView.TryGetFilteredInRow(extCandidate.Reference, FilteredCandidate) Then
+                    ' Only rows from the SELTATOR:MAT table, when it is in scope, that are also
+                    ' filtered in by the current view count as materials. Any match clears the
+                    ' single-object flag.
+                    If refTable IsNot Nothing AndAlso extCandidate.Table = refTable.ModelTable AndAlso candidate.Table.ModelView.TryGetFilteredInRow(extCandidate.Reference, FilteredCandidate) Then
                         _singleObject = False
                         result.Add(FilteredCandidate)
                     End If

@@ -70,6 +70,12 @@ Public Class MaterialTests
         Dim brick = MaterialRow("Facade wall", "Brick")
         Assert.Same(brick.ModelRow, solver.ExpandPickedRow(brick).Single().ModelRow)
         Assert.Equal("Wall: Wall", solver.GetPickData(wall, New RowViewCollection, PickDataStyle.Grouped).Caption)
+
+        ' In a view without the material table, a row that others refer to is picked itself.
+        Dim bare As New ModelFile(SamplePath, New Cube)
+        Dim brickMaterial As RowView = Nothing
+        Call New ModelView(bare.Model).TryGetFilteredInRow(bare.Rows("M_BRICK").Reference, brickMaterial)
+        Assert.Same(brickMaterial, solver.GetPickedRows(New RowViewCollection(brickMaterial)).Single())
     End Sub
 
 End Class

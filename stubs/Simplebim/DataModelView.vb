@@ -63,9 +63,11 @@ Namespace Datacubist.Simplebim.Developer.Core.DataCube.DataModelView
             End Get
         End Property
 
+        ''' <summary>Nothing when the model has no such table, as for a table out of the view's scope.</summary>
         Default Public ReadOnly Property Item(key As String) As TableView
             Get
-                Return Me(_modelView.Model.Tables(key))
+                Dim table = _modelView.Model.Tables(key)
+                Return If(table Is Nothing, Nothing, Me(table))
             End Get
         End Property
 
