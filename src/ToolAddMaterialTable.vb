@@ -51,7 +51,8 @@ Public Class ToolAddMaterialTable
 
     Public Sub Apply(modelView As ModelView) Implements ITemplateModule2.Apply
         ' Runs only when the table is missing, so applying again leaves an existing table and
-        ' its columns untouched.
+        ' its columns untouched and reports no change.
+        _added = False
         If Not modelView.Model.Tables.Contains("SELTATOR:MAT") Then
             Dim newTable = modelView.Model.Tables.Add("SELTATOR:MAT")
             ' The new table gets only the SELTATOR:MAT:USEDBY column. It is then brought into
@@ -60,8 +61,7 @@ Public Class ToolAddMaterialTable
             newTable.Columns.Add(column2, CType(7, ColumnType))
             Dim lca = modelView.InScopeTables(newTable)
             modelView.TableClassifications.Add(Classifications.GetClassification("DC:RESOURCE", modelView.Cube), lca)
-            ' Both ModelChanged and ModelViewChanged report this flag. It is never reset, so
-            ' it stays True after the first add on this instance.
+            ' Both ModelChanged and ModelViewChanged report this flag of the last apply.
             _added = True
         End If
     End Sub
