@@ -132,6 +132,7 @@ Friend Class OptimiWebServiceAPI
                         End Select
 
                         errorResponseCodeText = responseCode.ToString
+                        response.Close()
                         ok = False
                     End If
                 Else
@@ -149,6 +150,7 @@ Friend Class OptimiWebServiceAPI
                     Dim reqStream2 As IO.Stream = response2.GetResponseStream()
                     Dim reader2 As IO.StreamReader = New IO.StreamReader(reqStream2)
                     Dim responseValue2 As String = reader2.ReadToEnd()
+                    response2.Close()
 
                     If Not String.IsNullOrWhiteSpace(responseValue2) Then
                         errorResponseCodeText = String.Format("({0}): {1}", responseCode, responseValue2)
@@ -220,35 +222,35 @@ Friend Class OptimiWebServiceAPI
         For Each key In parameters.Keys
             req.Headers.Add(key, parameters(key))
         Next
-        Dim requestStream As System.IO.Stream = req.GetRequestStream()
-        Dim formDataTemplate = "Content-Disposition: form-data; name=""{0}""" & ControlChars.CrLf & ControlChars.CrLf & "{1}"
-        For Each key In parameters.Keys
+        Using requestStream As System.IO.Stream = req.GetRequestStream()
+            Dim formDataTemplate = "Content-Disposition: form-data; name=""{0}""" & ControlChars.CrLf & ControlChars.CrLf & "{1}"
+            For Each key In parameters.Keys
+                requestStream.Write(boundaryBytes, 0, boundaryBytes.Length)
+                Dim formItem = String.Format(formDataTemplate, key, parameters(key))
+
+                Dim formItemBytes = System.Text.Encoding.UTF8.GetBytes(formItem)
+                requestStream.Write(formItemBytes, 0, formItemBytes.Length)
+            Next
+
             requestStream.Write(boundaryBytes, 0, boundaryBytes.Length)
-            Dim formItem = String.Format(formDataTemplate, key, parameters(key))
+            ' The part header ends in a blank line (two CRLFs), so the file bytes that follow form
+            ' the part body.
+            Dim s = String.Format("Content-Disposition: form-data; name=""{0}""; filename=""{1}""" & ControlChars.Cr & ControlChars.Lf & "Content-Type: {2}" & ControlChars.Cr & ControlChars.Lf & ControlChars.Cr & ControlChars.Lf, uploadedFileKeyOnServer, fileName, contentType)
+            Dim s2 = System.Text.Encoding.UTF8.GetBytes(s)
+            requestStream.Write(s2, 0, s2.Length)
 
-            Dim formItemBytes = System.Text.Encoding.UTF8.GetBytes(formItem)
-            requestStream.Write(formItemBytes, 0, formItemBytes.Length)
-        Next
-
-        requestStream.Write(boundaryBytes, 0, boundaryBytes.Length)
-        ' The part header ends in a blank line (two CRLFs), so the file bytes that follow form
-        ' the part body.
-        Dim s = String.Format("Content-Disposition: form-data; name=""{0}""; filename=""{1}""" & ControlChars.Cr & ControlChars.Lf & "Content-Type: {2}" & ControlChars.Cr & ControlChars.Lf & ControlChars.Cr & ControlChars.Lf, uploadedFileKeyOnServer, fileName, contentType)
-        Dim s2 = System.Text.Encoding.UTF8.GetBytes(s)
-        requestStream.Write(s2, 0, s2.Length)
-
-        Dim fStream As New System.IO.FileStream(filepath, System.IO.FileMode.Open, System.IO.FileAccess.Read)
-        Dim buffer() As Byte = New Byte((4096) - 1) {}
-        Dim bytesRead As Integer = 0
-        ' Copies the file in 4096-byte chunks until Read returns 0. InlineAssignHelper lets
-        ' the loop assign and test in one expression.
-        Do While InlineAssignHelper(bytesRead, fStream.Read(buffer, 0, buffer.Length)) <> 0
-            requestStream.Write(buffer, 0, bytesRead)
-        Loop
-        fStream.Close()
-        Dim bytetrailer As Byte() = System.Text.Encoding.ASCII.GetBytes(ControlChars.CrLf & "--" & fileFormDataBoundary & "--" & ControlChars.Cr & ControlChars.Lf)
-        requestStream.Write(bytetrailer, 0, bytetrailer.Length)
-        requestStream.Close()
+            Using fStream As New System.IO.FileStream(filepath, System.IO.FileMode.Open, System.IO.FileAccess.Read)
+                Dim buffer() As Byte = New Byte((4096) - 1) {}
+                Dim bytesRead As Integer = 0
+                ' Copies the file in 4096-byte chunks until Read returns 0. InlineAssignHelper lets
+                ' the loop assign and test in one expression.
+                Do While InlineAssignHelper(bytesRead, fStream.Read(buffer, 0, buffer.Length)) <> 0
+                    requestStream.Write(buffer, 0, bytesRead)
+                Loop
+            End Using
+            Dim bytetrailer As Byte() = System.Text.Encoding.ASCII.GetBytes(ControlChars.CrLf & "--" & fileFormDataBoundary & "--" & ControlChars.Cr & ControlChars.Lf)
+            requestStream.Write(bytetrailer, 0, bytetrailer.Length)
+        End Using
 
         Dim response As Net.WebResponse = Nothing
         Try
@@ -262,6 +264,7 @@ Friend Class OptimiWebServiceAPI
                 ok = True
             Else
                 responseCode = CInt(DirectCast(response, System.Net.HttpWebResponse).StatusCode)
+                response.Close()
             End If
         Catch ex As Exception
             If TypeOf ex Is Net.WebException AndAlso TypeOf DirectCast(ex, Net.WebException).Response Is Net.HttpWebResponse Then
@@ -271,6 +274,7 @@ Friend Class OptimiWebServiceAPI
                 Dim reqStream2 As IO.Stream = response2.GetResponseStream()
                 Dim reader2 As IO.StreamReader = New IO.StreamReader(reqStream2)
                 Dim responseValue2 As String = reader2.ReadToEnd()
+                response2.Close()
 
                 If Not String.IsNullOrWhiteSpace(responseValue2) Then
                     errorStatus = String.Format("({0}): {1}", responseCode, responseValue2)
@@ -364,8 +368,7 @@ Friend Class OptimiWebServiceAPI
 
                 If Not (response Is Nothing) Then
                     If response.StatusCode = Net.HttpStatusCode.OK Then
-                        DownloadFile(response, filepath)
-                        success = True
+                        success = DownloadFile(response, filepath)
                         Exit While
                     Else
                         responseCode = CInt(response.StatusCode)
