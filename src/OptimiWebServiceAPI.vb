@@ -69,8 +69,6 @@ Friend Class OptimiWebServiceAPI
     ''' frmFail dialog and returns False.
     ''' </summary>
     Public Shared Function TryLogin(ByRef loginResult As LoginResult, ByVal userName As String, ByVal password As String, ByVal settings As OneClickSettings) As Boolean
-        Dim responseValue As String = String.Empty
-        Dim errorMessage As String = String.Empty
         Dim errorUrl As String = String.Empty
 
         errorUrl = settings.errorUrl
@@ -93,7 +91,6 @@ Friend Class OptimiWebServiceAPI
             Dim ms = New System.IO.MemoryStream()
             Dim ser = New DataContractJsonSerializer(GetType(Login))
             ser.WriteObject(ms, thisLogin)
-            Dim enc = New UTF8Encoding()
 
             Dim reqStream As System.IO.Stream = req.GetRequestStream()
             ' GetBuffer returns the whole internal buffer, which can be longer than the data.
@@ -144,11 +141,11 @@ Friend Class OptimiWebServiceAPI
                 ' message is shown. 402 and 403 pick their links as above.
                 If TypeOf ex Is Net.WebException AndAlso TypeOf DirectCast(ex, Net.WebException).Response Is Net.HttpWebResponse Then
                     Dim response2 As Net.HttpWebResponse = DirectCast(DirectCast(ex, Net.WebException).Response, Net.HttpWebResponse)
-                    responseCode = CInt(DirectCast(response2, System.Net.HttpWebResponse).StatusCode)
+                    responseCode = CInt(response2.StatusCode)
                     errorUrl = If(responseCode = 402, settings.noLicenseUrl, If(responseCode = 403, settings.failedLoginUrl, errorUrl))
 
-                    Dim reqStream2 As IO.Stream = response2.GetResponseStream()
-                    Dim reader2 As IO.StreamReader = New IO.StreamReader(reqStream2)
+                    Dim responseStream2 As IO.Stream = response2.GetResponseStream()
+                    Dim reader2 As IO.StreamReader = New IO.StreamReader(responseStream2)
                     Dim responseValue2 As String = reader2.ReadToEnd()
                     response2.Close()
 
@@ -235,20 +232,20 @@ Friend Class OptimiWebServiceAPI
             requestStream.Write(boundaryBytes, 0, boundaryBytes.Length)
             ' The part header ends in a blank line (two CRLFs), so the file bytes that follow form
             ' the part body.
-            Dim s = String.Format("Content-Disposition: form-data; name=""{0}""; filename=""{1}""" & ControlChars.Cr & ControlChars.Lf & "Content-Type: {2}" & ControlChars.Cr & ControlChars.Lf & ControlChars.Cr & ControlChars.Lf, uploadedFileKeyOnServer, fileName, contentType)
-            Dim s2 = System.Text.Encoding.UTF8.GetBytes(s)
-            requestStream.Write(s2, 0, s2.Length)
+            Dim fileHeader = String.Format("Content-Disposition: form-data; name=""{0}""; filename=""{1}""" & ControlChars.CrLf & "Content-Type: {2}" & ControlChars.CrLf & ControlChars.CrLf, uploadedFileKeyOnServer, fileName, contentType)
+            Dim fileHeaderBytes = System.Text.Encoding.UTF8.GetBytes(fileHeader)
+            requestStream.Write(fileHeaderBytes, 0, fileHeaderBytes.Length)
 
             Using fStream As New System.IO.FileStream(filepath, System.IO.FileMode.Open, System.IO.FileAccess.Read)
-                Dim buffer() As Byte = New Byte((4096) - 1) {}
-                Dim bytesRead As Integer = 0
-                ' Copies the file in 4096-byte chunks until Read returns 0. InlineAssignHelper lets
-                ' the loop assign and test in one expression.
-                Do While InlineAssignHelper(bytesRead, fStream.Read(buffer, 0, buffer.Length)) <> 0
+                Dim buffer() As Byte = New Byte(4095) {}
+                ' Copies the file in 4096-byte chunks until Read returns 0.
+                Dim bytesRead As Integer = fStream.Read(buffer, 0, buffer.Length)
+                Do While bytesRead <> 0
                     requestStream.Write(buffer, 0, bytesRead)
+                    bytesRead = fStream.Read(buffer, 0, buffer.Length)
                 Loop
             End Using
-            Dim bytetrailer As Byte() = System.Text.Encoding.ASCII.GetBytes(ControlChars.CrLf & "--" & fileFormDataBoundary & "--" & ControlChars.Cr & ControlChars.Lf)
+            Dim bytetrailer As Byte() = System.Text.Encoding.ASCII.GetBytes(ControlChars.CrLf & "--" & fileFormDataBoundary & "--" & ControlChars.CrLf)
             requestStream.Write(bytetrailer, 0, bytetrailer.Length)
         End Using
 
@@ -269,10 +266,10 @@ Friend Class OptimiWebServiceAPI
         Catch ex As Exception
             If TypeOf ex Is Net.WebException AndAlso TypeOf DirectCast(ex, Net.WebException).Response Is Net.HttpWebResponse Then
                 Dim response2 As Net.HttpWebResponse = DirectCast(DirectCast(ex, Net.WebException).Response, Net.HttpWebResponse)
-                responseCode = CInt(DirectCast(response2, System.Net.HttpWebResponse).StatusCode)
+                responseCode = CInt(response2.StatusCode)
 
-                Dim reqStream2 As IO.Stream = response2.GetResponseStream()
-                Dim reader2 As IO.StreamReader = New IO.StreamReader(reqStream2)
+                Dim responseStream2 As IO.Stream = response2.GetResponseStream()
+                Dim reader2 As IO.StreamReader = New IO.StreamReader(responseStream2)
                 Dim responseValue2 As String = reader2.ReadToEnd()
                 response2.Close()
 
@@ -302,22 +299,22 @@ Friend Class OptimiWebServiceAPI
             Return True
         ElseIf Not String.IsNullOrEmpty(errorStatus) Then
             If Not (loginResult Is Nothing) Then
-                Dim failedProcessing1 = New frmFail(errorStatus, AddBearerToErrorURL(errorUrl, loginResult.access_token), settings.errorMessage, False)
-                failedProcessing1.ShowDialog(Broker.Frame)
+                Dim failedProcessing = New frmFail(errorStatus, AddBearerToErrorURL(errorUrl, loginResult.access_token), settings.errorMessage, False)
+                failedProcessing.ShowDialog(Broker.Frame)
                 Return False
             Else
-                Dim failedProcessing1 = New frmFail(errorStatus, errorUrl, settings.errorMessage, False)
-                failedProcessing1.ShowDialog(Broker.Frame)
+                Dim failedProcessing = New frmFail(errorStatus, errorUrl, settings.errorMessage, False)
+                failedProcessing.ShowDialog(Broker.Frame)
                 Return False
             End If
         Else
             If Not (loginResult Is Nothing) Then
-                Dim failedProcessing3 = New frmFail(responseCode.ToString, AddBearerToErrorURL(settings.errorUrl, loginResult.access_token), settings.errorMessage, False)
-                failedProcessing3.ShowDialog(Broker.Frame)
+                Dim failedProcessing = New frmFail(responseCode.ToString, AddBearerToErrorURL(settings.errorUrl, loginResult.access_token), settings.errorMessage, False)
+                failedProcessing.ShowDialog(Broker.Frame)
                 Return False
             Else
-                Dim failedProcessing3 = New frmFail(responseCode.ToString, settings.errorUrl, settings.errorMessage, False)
-                failedProcessing3.ShowDialog(Broker.Frame)
+                Dim failedProcessing = New frmFail(responseCode.ToString, settings.errorUrl, settings.errorMessage, False)
+                failedProcessing.ShowDialog(Broker.Frame)
                 Return False
             End If
         End If
@@ -452,8 +449,8 @@ Friend Class OptimiWebServiceAPI
         Else
             ' The link always carries the access token, so loginResult is needed on this path
             ' as well.
-            Dim failedProcessing3 = New frmFail(errorMessage, AddBearerToErrorURL(settings.errorUrl, loginResult.access_token), settings.errorMessage, False)
-            failedProcessing3.ShowDialog(Broker.Frame)
+            Dim failedProcessing = New frmFail(errorMessage, AddBearerToErrorURL(settings.errorUrl, loginResult.access_token), settings.errorMessage, False)
+            failedProcessing.ShowDialog(Broker.Frame)
         End If
 
         Return success
@@ -482,7 +479,7 @@ Friend Class OptimiWebServiceAPI
                 output = IO.File.Create(filePath)
                 ' VB array bounds are inclusive, so this buffer holds 1025 bytes.
                 Dim data As Byte() = New Byte(1024) {}
-                Dim bytes As Integer = Nothing
+                Dim bytes As Integer
                 Do
                     bytes = input.Read(data, 0, data.Length)
                     output.Write(data, 0, bytes)
@@ -513,11 +510,6 @@ Friend Class OptimiWebServiceAPI
             End If
         End Try
         Return False
-    End Function
-
-    Private Shared Function InlineAssignHelper(Of T)(ByRef target As T, ByVal value As T) As T
-        target = value
-        Return value
     End Function
 
     Friend Shared Sub SaveSettings(ByVal userName As String, ByVal password As String)
