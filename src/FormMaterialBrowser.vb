@@ -63,8 +63,7 @@ Public Class FormMaterialBrowser
                         matFirst = GetMaterial(row.ModelRow)
                         first = False
                     Else
-                        Dim matOther As MaterialResult = Nothing
-                        matOther = GetMaterial(row.ModelRow)
+                        Dim matOther As MaterialResult = GetMaterial(row.ModelRow)
                         If Not IsTheSameMaterial(matFirst, matOther) Then
                             same = False
                             Exit For
@@ -103,7 +102,6 @@ Public Class FormMaterialBrowser
     ''' name is the same as no other.
     ''' </summary>
     Private Function IsTheSameMaterial(firstMat As MaterialResult, secondMat As MaterialResult) As Boolean
-        Dim mdl As Model = _modelPlayer.ActiveModel
         If firstMat Is Nothing OrElse secondMat Is Nothing Then
             Return False
         ElseIf firstMat.[Class] = secondMat.[Class] AndAlso firstMat.IfcMaterial = secondMat.IfcMaterial AndAlso firstMat.FullName = secondMat.FullName AndAlso firstMat.EPDNumber = secondMat.EPDNumber Then
@@ -122,23 +120,23 @@ Public Class FormMaterialBrowser
         Dim matName As String = Nothing
         Dim matQty As Datacubist.Simplebim.Developer.Core.DataCube.DataModel.CellValues.MeasureValue = Nothing
         Dim fullName As String = String.Empty
-        Dim EDPNumber As String = String.Empty
+        Dim epdNumber As String = String.Empty
 
         If matRow.Helper.TryGetString("SELTATOR:MAT:BELONGS_TO_CLASS", matClass) AndAlso matRow.Helper.TryGetString("SELTATOR:MAT:MATERIAL_NAME", matName) Then
-            Dim thicknessValue As Boolean = False
+            Dim hasThickness As Boolean = False
             If matRow.Helper.TryGetMeasureValue("SELTATOR:MAT:THICKNESS_(CALC)", matQty) Then
-                thicknessValue = True
+                hasThickness = True
             ElseIf matRow.Helper.TryGetMeasureValue("SELTATOR:MAT:THICKNESS_(CALC)", matQty) Then
-                thicknessValue = True
+                hasThickness = True
             End If
 
             matRow.Helper.TryGetString("SELTATOR:MAT:FULL_NAME_SELTADEX", fullName)
-            matRow.Helper.TryGetString("SELTATOR:MAT:EPDNUMBER", EDPNumber)
+            matRow.Helper.TryGetString("SELTATOR:MAT:EPDNUMBER", epdNumber)
 
-            If thicknessValue Then
-                Return New MaterialResult(matClass, matName, matQty.Value, String.Empty, Nothing, Nothing, String.Empty, fullName, EDPNumber)
+            If hasThickness Then
+                Return New MaterialResult(matClass, matName, matQty.Value, String.Empty, Nothing, Nothing, String.Empty, fullName, epdNumber)
             Else
-                Return New MaterialResult(matClass, matName, Nothing, String.Empty, Nothing, Nothing, String.Empty, fullName, EDPNumber)
+                Return New MaterialResult(matClass, matName, Nothing, String.Empty, Nothing, Nothing, String.Empty, fullName, epdNumber)
             End If
         Else
             Return Nothing

@@ -27,7 +27,7 @@ Friend Class MaterialSeltaDex
         End If
         colView = tableView.InScopeColumns("SELTATOR:MAT:STRUCTURAL")
         Dim matQty As MeasureValue
-        Dim fromVoluName As String
+        Dim fromVolumeName As String
         Dim fromAreaName As String
         Dim fromThickName As String
         Dim booleanValue As BooleanValue = Nothing
@@ -94,9 +94,9 @@ Friend Class MaterialSeltaDex
             colView = tableView.InScopeColumns("SELTATOR:MAT:ADD:EPD_NUMBER")
         End If
         If colView IsNot Nothing AndAlso matRowView.ModelRow.Helper.TryGetString(colView.ModelColumn, stringValue) Then
-            _EDPNumber = stringValue
+            _EPDNumber = stringValue
         Else
-            _EDPNumber = String.Empty
+            _EPDNumber = String.Empty
         End If
 
         'SELTATOR:MAT:SOLIDITYUSER
@@ -129,11 +129,11 @@ Friend Class MaterialSeltaDex
             _qtyType = "???"
         End If
         If ifcQuantity Then
-            fromVoluName = "SELTATOR:MAT:NET_VOLUME"
+            fromVolumeName = "SELTATOR:MAT:NET_VOLUME"
             fromAreaName = "SELTATOR:MAT:NET_AREA"
             fromThickName = "SELTATOR:MAT:THICKNESS"
         Else
-            fromVoluName = "SELTATOR:MAT:NET_VOLUME_(CALC)"
+            fromVolumeName = "SELTATOR:MAT:NET_VOLUME_(CALC)"
             fromAreaName = "SELTATOR:MAT:NET_AREA_(CALC)"
             fromThickName = "SELTATOR:MAT:THICKNESS_(CALC)"
         End If
@@ -149,7 +149,7 @@ Friend Class MaterialSeltaDex
                     _quantity = matQty.Value
                 End If
             Case "M3"
-                matQty = matRowView.ModelRow.Helper.GetMeasureValue(fromVoluName)
+                matQty = matRowView.ModelRow.Helper.GetMeasureValue(fromVolumeName)
                 ' A zero volume is treated like a missing one.
                 If matQty Is Nothing OrElse matQty.Value = 0 Then
                     _quantity = 0
@@ -273,7 +273,7 @@ Friend Class MaterialSeltaDex
         If Me.Composite <> matSeltaDex.Composite Then
             Return False
         End If
-        If Me.EDPNumber <> matSeltaDex.EDPNumber Then
+        If Me.EPDNumber <> matSeltaDex.EPDNumber Then
             Return False
         End If
         If Me.Solidity <> matSeltaDex.Solidity Then
@@ -410,9 +410,9 @@ Friend Class MaterialSeltaDex
         End Get
     End Property
 
-    Friend ReadOnly Property EDPNumber As String
+    Friend ReadOnly Property EPDNumber As String
         Get
-            Return _EDPNumber
+            Return _EPDNumber
         End Get
     End Property
 
@@ -439,6 +439,6 @@ Friend Class MaterialSeltaDex
     Private _fullName As String
     Private _additionalData As Dictionary(Of String, String)
     Private _additionalDataResolved As Dictionary(Of String, List(Of String))
-    Private _EDPNumber As String
+    Private _EPDNumber As String
     Private _solidity As Double
 End Class

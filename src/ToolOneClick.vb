@@ -121,7 +121,7 @@ Public Class ToolOneClick
 
         Dim lines As New List(Of String) From {ToCsv({"class", "material", "full name", "EPD number", "quantity type", "quantity", "area", "thickness", "composite", "structural", "solidity", "types", "roles"}.Concat(additionalColumns.Select(Function(c) c.Name)))}
         For Each m In materials
-            Dim values = {m.Class, m.IfcMaterial, m.FullName, m.EDPNumber, m.QtyType, Number(m.Quantity), Number(m.Area), If(m.Thickness = 0, "", Number(m.Thickness)), m.Composite.ToString, m.Structural.ToString, Number(m.Solidity),
+            Dim values = {m.Class, m.IfcMaterial, m.FullName, m.EPDNumber, m.QtyType, Number(m.Quantity), Number(m.Area), If(m.Thickness = 0, "", Number(m.Thickness)), m.Composite.ToString, m.Structural.ToString, Number(m.Solidity),
                 Joined(m.TypeResolved, m.Type), Joined(m.RoleResolved, m.Role)}
             Dim additional = additionalColumns.Select(Function(c) Joined(m.AdditionalDataResolved?(c.Name), m.AdditionalData(c.Name)))
             lines.Add(ToCsv(values.Concat(additional)))
