@@ -33,8 +33,7 @@ Public Class MaterialPickSolver
     End Function
 
     Private Function GetReferencedByMaterialRows(candidate As RowView) As RowViewCollection
-        Dim FilteredCandidate As RowView = Nothing
-        Dim resultName As String = String.Empty
+        Dim filteredCandidate As RowView = Nothing
         Dim refTable As TableView = candidate.Table.ModelView.InScopeTables("SELTATOR:MAT")
         Dim refValueList As ReferenceValueList = candidate.ModelRow.ReferencedBy
         Dim candidateModel As Model = candidate.ModelRow.Model
@@ -49,9 +48,9 @@ Public Class MaterialPickSolver
                     ' Only rows from the SELTATOR:MAT table, when it is in scope, that are also
                     ' filtered in by the current view count as materials. Any match clears the
                     ' single-object flag.
-                    If refTable IsNot Nothing AndAlso extCandidate.Table = refTable.ModelTable AndAlso candidate.Table.ModelView.TryGetFilteredInRow(extCandidate.Reference, FilteredCandidate) Then
+                    If refTable IsNot Nothing AndAlso extCandidate.Table = refTable.ModelTable AndAlso candidate.Table.ModelView.TryGetFilteredInRow(extCandidate.Reference, filteredCandidate) Then
                         _singleObject = False
-                        result.Add(FilteredCandidate)
+                        result.Add(filteredCandidate)
                     End If
                 End If
             Next

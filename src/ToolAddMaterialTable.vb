@@ -57,10 +57,10 @@ Public Class ToolAddMaterialTable
             Dim newTable = modelView.Model.Tables.Add("SELTATOR:MAT")
             ' The new table gets only the SELTATOR:MAT:USEDBY column. It is then brought into
             ' the view's scope and classified as DC:RESOURCE.
-            Dim column2 = modelView.Cube.Identities("SELTATOR:MAT:USEDBY")
-            newTable.Columns.Add(column2, CType(7, ColumnType))
-            Dim lca = modelView.InScopeTables(newTable)
-            modelView.TableClassifications.Add(Classifications.GetClassification("DC:RESOURCE", modelView.Cube), lca)
+            Dim usedByIdentity = modelView.Cube.Identities("SELTATOR:MAT:USEDBY")
+            newTable.Columns.Add(usedByIdentity, ColumnType.Reference)
+            Dim newTableView = modelView.InScopeTables(newTable)
+            modelView.TableClassifications.Add(Classifications.GetClassification("DC:RESOURCE", modelView.Cube), newTableView)
             ' Both ModelChanged and ModelViewChanged report this flag of the last apply.
             _added = True
         End If
