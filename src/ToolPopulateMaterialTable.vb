@@ -69,7 +69,7 @@ Public Class ToolPopulateMaterialTable
 
     Private _refGeometryVolumeUnit As VolumeUnit
 
-    Private _solitidyThreshold As Double
+    Private _solidityThreshold As Double
     Private _thicknessCheckThreshold As Double
     Private _showIFCWarnings As Boolean
 
@@ -89,9 +89,9 @@ Public Class ToolPopulateMaterialTable
 
         Dim seltaDexSettings As ModuleConfiguration = Nothing
 
-        Dim seltaDexSettingsFilePath As String
+        Dim settingValue As String
 
-        seltaDexSettingsFilePath = Nothing
+        settingValue = Nothing
 
         Try
 
@@ -102,8 +102,8 @@ Public Class ToolPopulateMaterialTable
             seltaDexSettings = New ModuleConfiguration()
             If Tools.TryReadConfigurationFromIniFile(seltaDexSettingsFile.FullName, "Calculation", seltaDexSettings) Then
 
-                If seltaDexSettings.TryGetValue("solidity_threshold", seltaDexSettingsFilePath) Then
-                    setting = Convert.ToDouble(seltaDexSettingsFilePath)
+                If seltaDexSettings.TryGetValue("solidity_threshold", settingValue) Then
+                    setting = Convert.ToDouble(settingValue)
                     Return True
                 End If
 
@@ -121,9 +121,9 @@ Public Class ToolPopulateMaterialTable
 
         Dim seltaDexSettings As ModuleConfiguration = Nothing
 
-        Dim seltaDexSettingsFilePath As String
+        Dim settingValue As String
 
-        seltaDexSettingsFilePath = Nothing
+        settingValue = Nothing
 
         Try
 
@@ -134,8 +134,8 @@ Public Class ToolPopulateMaterialTable
             seltaDexSettings = New ModuleConfiguration()
             If Tools.TryReadConfigurationFromIniFile(seltaDexSettingsFile.FullName, "Calculation", seltaDexSettings) Then
 
-                If seltaDexSettings.TryGetValue("thickness_check_threshold", seltaDexSettingsFilePath) Then
-                    setting = Convert.ToDouble(seltaDexSettingsFilePath)
+                If seltaDexSettings.TryGetValue("thickness_check_threshold", settingValue) Then
+                    setting = Convert.ToDouble(settingValue)
                     Return True
                 End If
 
@@ -153,9 +153,9 @@ Public Class ToolPopulateMaterialTable
 
         Dim seltaDexSettings As ModuleConfiguration = Nothing
 
-        Dim seltaDexSettingsFilePath As String
+        Dim settingValue As String
 
-        seltaDexSettingsFilePath = Nothing
+        settingValue = Nothing
 
         Try
 
@@ -166,10 +166,10 @@ Public Class ToolPopulateMaterialTable
             seltaDexSettings = New ModuleConfiguration()
             If Tools.TryReadConfigurationFromIniFile(seltaDexSettingsFile.FullName, "Calculation", seltaDexSettings) Then
 
-                If seltaDexSettings.TryGetValue("IFCWarnings", seltaDexSettingsFilePath) Then
+                If seltaDexSettings.TryGetValue("IFCWarnings", settingValue) Then
                     ' Any value other than "off", compared case-insensitively, turns the warnings
                     ' on. Without the key the warnings stay off by default.
-                    If seltaDexSettingsFilePath.ToLower = "off" Then
+                    If settingValue.ToLower = "off" Then
                         setting = False
                     Else
                         setting = True
@@ -262,11 +262,11 @@ Public Class ToolPopulateMaterialTable
 
         ' Events are suspended only if they were not already. The resume near the end runs only
         ' when this call suspended them, so an outer caller's suspension is left alone.
-        Dim wasEventsSuspened As Boolean
+        Dim wasEventsSuspended As Boolean
         If modelView.Model.IsSuspendedEvents Then
-            wasEventsSuspened = True
+            wasEventsSuspended = True
         Else
-            wasEventsSuspened = False
+            wasEventsSuspended = False
             modelView.Model.SuspendEvents(True)
         End If
 
@@ -342,12 +342,12 @@ Public Class ToolPopulateMaterialTable
         _refGeometryVolumeUnit = DirectCast(modelView.Model.ReferenceGeometry3D, Datacubist.Simplebim.Developer.Core.DataCube.ReferenceGeometry.ReferenceGeometryBase).VolumeUnit
 
         ' Defaults
-        _solitidyThreshold = 25
+        _solidityThreshold = 25
 
         _thicknessCheckThreshold = 10
 
-        If Not TryLoadSeltaDexSolidityThresholdSettingsFromFile(_solitidyThreshold) Then
-            _solitidyThreshold = 25
+        If Not TryLoadSeltaDexSolidityThresholdSettingsFromFile(_solidityThreshold) Then
+            _solidityThreshold = 25
         End If
 
         If Not TryLoadSeltaDexThicknessThresholdSettingsFromFile(_thicknessCheckThreshold) Then
@@ -438,7 +438,7 @@ Public Class ToolPopulateMaterialTable
 #End Region
 
         ' Events are resumed before the reload and classification steps that follow.
-        If (Not wasEventsSuspened) Then _modelView.Model.ResumeEvents()
+        If (Not wasEventsSuspended) Then _modelView.Model.ResumeEvents()
 
         ' New rows are marked included so that the reload shows them.
         IncludeExcludeEngine.ClassifyRowViewsAsIncluded(_matTableView.InScopeRows)
@@ -587,7 +587,7 @@ Public Class ToolPopulateMaterialTable
 
         Dim tempRow As Datacubist.Simplebim.Developer.Core.DataCube.DataModel.Row
 
-        Dim area As MeasureValue = Nothing
+        Dim quantity As MeasureValue = Nothing
         Dim modelViewRow As RowView = Nothing
         Dim modelViewColumn As ColumnView
         Dim modelViewCell As Cell
@@ -595,7 +595,7 @@ Public Class ToolPopulateMaterialTable
         Dim addColumnKey As String
         Dim addIdentity As IdentityBase
         Dim thicknessIssuePercent As Integer = 0
-        Dim emptyVolume As New MeasureValue(0)
+        Dim emptyValue As New MeasureValue(0)
 
         Dim containerRow As Row
 
@@ -655,8 +655,8 @@ Public Class ToolPopulateMaterialTable
             Else
                 ' A missing layer thickness is recorded as an explicit 0, not left empty. It is
                 ' also reported as an IFC warning further down.
-                tempRow.Cells.Add(_matColThickness.Key, emptyVolume)
-                tempRow.Cells.Add(_matColThicknessCalc.Key, emptyVolume)
+                tempRow.Cells.Add(_matColThickness.Key, emptyValue)
+                tempRow.Cells.Add(_matColThicknessCalc.Key, emptyValue)
             End If
 
             ' A zero total means no layer in the set had a usable thickness, so proportional
@@ -670,16 +670,16 @@ Public Class ToolPopulateMaterialTable
 
                 If layerThicknessInMM IsNot Nothing Then
 
-                    If TryGetIfcAreaInM2(instanceRow, area) Then
-                        tempRow.Cells.Add(_matColNetArea.Key, area)
+                    If TryGetIfcAreaInM2(instanceRow, quantity) Then
+                        tempRow.Cells.Add(_matColNetArea.Key, quantity)
                         ' Layer thickness is in mm and area in m². Example: 200 mm on 12 m² gives
                         ' 0.2 × 12 = 2.4 m³.
-                        tempRow.Cells.Add(_matColNetVolume.Key, New MeasureValue((layerThicknessInMM.Value / 1000) * area.Value))
+                        tempRow.Cells.Add(_matColNetVolume.Key, New MeasureValue((layerThicknessInMM.Value / 1000) * quantity.Value))
                     End If
 
-                    If TryGetDatacubistAreaInM2(instanceRow, tempRow, calculationErrors, area) Then
-                        tempRow.Cells.Add(_matColNetAreaCalc.Key, area)
-                        tempRow.Cells.Add(_matColNetVolumeCalc.Key, New MeasureValue((layerThicknessInMM.Value / 1000) * area.Value))
+                    If TryGetDatacubistAreaInM2(instanceRow, tempRow, calculationErrors, quantity) Then
+                        tempRow.Cells.Add(_matColNetAreaCalc.Key, quantity)
+                        tempRow.Cells.Add(_matColNetVolumeCalc.Key, New MeasureValue((layerThicknessInMM.Value / 1000) * quantity.Value))
                     End If
 
                     If layerThicknessInMM.Value = 0 Then
@@ -688,13 +688,13 @@ Public Class ToolPopulateMaterialTable
 
                 Else
 
-                    If TryGetIfcAreaInM2(instanceRow, area) Then
-                        tempRow.Cells.Add(_matColNetArea.Key, area)
+                    If TryGetIfcAreaInM2(instanceRow, quantity) Then
+                        tempRow.Cells.Add(_matColNetArea.Key, quantity)
                         tempRow.Cells.Add(_matColNetVolume.Key, New MeasureValue(0))
                     End If
 
-                    If TryGetDatacubistAreaInM2(instanceRow, tempRow, calculationErrors, area) Then
-                        tempRow.Cells.Add(_matColNetAreaCalc.Key, area)
+                    If TryGetDatacubistAreaInM2(instanceRow, tempRow, calculationErrors, quantity) Then
+                        tempRow.Cells.Add(_matColNetAreaCalc.Key, quantity)
                         tempRow.Cells.Add(_matColNetVolumeCalc.Key, New MeasureValue(0))
                     End If
 
@@ -706,16 +706,15 @@ Public Class ToolPopulateMaterialTable
 
                 If layerThicknessInMM IsNot Nothing Then
 
-                    If TryGetIfcVolumeInM3(instanceRow, area) Then
+                    If TryGetIfcVolumeInM3(instanceRow, quantity) Then
                         ' Each layer gets a share of the object volume in proportion to its
                         ' thickness. Example: an object of 6 m³ with layers of 100, 50 and 150 mm
-                        ' (300 total) gives 2 m³ to the 100 mm layer. The variable named area
-                        ' holds a volume in this branch.
-                        tempRow.Cells.Add(_matColNetVolume.Key, New MeasureValue((layerThicknessInMM.Value / totalLayerThicknessInMM) * area.Value))
+                        ' (300 total) gives 2 m³ to the 100 mm layer.
+                        tempRow.Cells.Add(_matColNetVolume.Key, New MeasureValue((layerThicknessInMM.Value / totalLayerThicknessInMM) * quantity.Value))
                     End If
 
-                    If TryGetDatacubistVolumeInM3(instanceRow, tempRow, calculationErrors, area) Then
-                        tempRow.Cells.Add(_matColNetVolumeCalc.Key, New MeasureValue((layerThicknessInMM.Value / totalLayerThicknessInMM) * area.Value))
+                    If TryGetDatacubistVolumeInM3(instanceRow, tempRow, calculationErrors, quantity) Then
+                        tempRow.Cells.Add(_matColNetVolumeCalc.Key, New MeasureValue((layerThicknessInMM.Value / totalLayerThicknessInMM) * quantity.Value))
                     End If
 
                     CheckThickness(instanceRow, tempRow, totalLayerThicknessInMM, otherErrors, thicknessIssuePercent)
@@ -754,13 +753,13 @@ Public Class ToolPopulateMaterialTable
                 End If
 
             Else
-                If TryGetDatacubistAreaInM2(instanceRow, tempRow, calculationErrors, area) Then
-                    tempRow.Cells.Add(_matColNetAreaCalc.Key, area)
+                If TryGetDatacubistAreaInM2(instanceRow, tempRow, calculationErrors, quantity) Then
+                    tempRow.Cells.Add(_matColNetAreaCalc.Key, quantity)
                 End If
             End If
 
-            If TryGetIfcAreaInM2(instanceRow, area) Then
-                tempRow.Cells.Add(_matColNetArea.Key, area)
+            If TryGetIfcAreaInM2(instanceRow, quantity) Then
+                tempRow.Cells.Add(_matColNetArea.Key, quantity)
             End If
 
         End If
@@ -844,7 +843,7 @@ Public Class ToolPopulateMaterialTable
                                      ByRef calculationErrors As String,
                                      ByRef otherErrors As String)
 
-        Dim area As Datacubist.Simplebim.Developer.Core.DataCube.DataModel.CellValues.MeasureValue = Nothing
+        Dim quantity As Datacubist.Simplebim.Developer.Core.DataCube.DataModel.CellValues.MeasureValue = Nothing
         Dim emptyValue As New MeasureValue(0)
 
         ' Windows, doors and coverings are quantified by area, and every other object by volume.
@@ -855,12 +854,12 @@ Public Class ToolPopulateMaterialTable
 
             matRow.Cells.Add(_matColQuantityType.Key, "Area")
 
-            If (TryGetIfcAreaInM2(instanceRow, area)) Then
-                matRow.Cells.Add(_matColNetArea.Key, area)
+            If (TryGetIfcAreaInM2(instanceRow, quantity)) Then
+                matRow.Cells.Add(_matColNetArea.Key, quantity)
             End If
 
-            If TryGetDatacubistAreaInM2(instanceRow, matRow, calculationErrors, area) Then
-                matRow.Cells.Add(_matColNetAreaCalc.Key, area)
+            If TryGetDatacubistAreaInM2(instanceRow, matRow, calculationErrors, quantity) Then
+                matRow.Cells.Add(_matColNetAreaCalc.Key, quantity)
             End If
 
         Else
@@ -868,12 +867,12 @@ Public Class ToolPopulateMaterialTable
 
             matRow.Cells.Add(_matColQuantityType.Key, "Volume")
 
-            If TryGetIfcVolumeInM3(instanceRow, area) Then
-                matRow.Cells.Add(_matColNetVolume.Key, area)
+            If TryGetIfcVolumeInM3(instanceRow, quantity) Then
+                matRow.Cells.Add(_matColNetVolume.Key, quantity)
             End If
 
-            If TryGetDatacubistVolumeInM3(instanceRow, matRow, calculationErrors, area) Then
-                matRow.Cells.Add(_matColNetVolumeCalc.Key, area)
+            If TryGetDatacubistVolumeInM3(instanceRow, matRow, calculationErrors, quantity) Then
+                matRow.Cells.Add(_matColNetVolumeCalc.Key, quantity)
             End If
 
         End If
@@ -966,7 +965,7 @@ Public Class ToolPopulateMaterialTable
 
     End Sub
 
-    Private Sub CheckThickness(instanceRow As Row, matRow As Row, totalLayerThicknessInMM As Double, ByRef otherErrors As String, ByRef thichnessIssuePercent As Integer)
+    Private Sub CheckThickness(instanceRow As Row, matRow As Row, totalLayerThicknessInMM As Double, ByRef otherErrors As String, ByRef thicknessIssuePercent As Integer)
         Dim datacubistThickness As MeasureValue = Nothing
 
         If TryGetDatacubistLengthMM(instanceRow, matRow, datacubistThickness) Then
@@ -978,8 +977,8 @@ Public Class ToolPopulateMaterialTable
                 ' 85 %, a deviation of 15. That exceeds the default 10, so "85 %" is reported. 180
                 ' mm gives 90 %, a deviation of exactly 10, which is not reported.
                 If Math.Abs((totalLayerThicknessInMM / datacubistThickness.Value) * 100 - 100) > _thicknessCheckThreshold Then
-                    thichnessIssuePercent = CInt((totalLayerThicknessInMM / datacubistThickness.Value) * 100)
-                    otherErrors = otherErrors + "," + String.Format("Total material layer thicknesses {0} % of geometric thickness", thichnessIssuePercent.ToString())
+                    thicknessIssuePercent = CInt((totalLayerThicknessInMM / datacubistThickness.Value) * 100)
+                    otherErrors = otherErrors + "," + String.Format("Total material layer thicknesses {0} % of geometric thickness", thicknessIssuePercent.ToString())
                 End If
             End If
         End If
@@ -1025,8 +1024,6 @@ Public Class ToolPopulateMaterialTable
                 If Not String.IsNullOrEmpty(returnValue) Then returnValue += "|"
                 returnValue += GetMaterialName(material)
             Next
-
-            Dim layerCount As Integer = refList.Count
 
         End If
 
@@ -1076,7 +1073,7 @@ Public Class ToolPopulateMaterialTable
         Select Case thicknessColumn.ColumnType
 
             Case ColumnType.Double
-                DirectCast(ifcMaterialLayerRow, Row).Helper.TryGetDoubleValue(thicknessColumn, thickness2)
+                ifcMaterialLayerRow.Helper.TryGetDoubleValue(thicknessColumn, thickness2)
                 If thickness2 IsNot Nothing Then
                     thicknessInMM = UnitUtility.ConvertMeasureValue(thickness2.Value, thicknessColumn.Model.Units.LengthUnit, New LengthUnit(DimensionalUnitName.Milli))
                     Return True
@@ -1086,7 +1083,7 @@ Public Class ToolPopulateMaterialTable
 
             Case ColumnType.MeasureValue
 
-                DirectCast(ifcMaterialLayerRow, Row).Helper.TryGetMeasureValue(thicknessColumn, thickness)
+                ifcMaterialLayerRow.Helper.TryGetMeasureValue(thicknessColumn, thickness)
                 If thickness IsNot Nothing Then
                     thicknessInMM = UnitUtility.ConvertMeasureValue(thickness.Value, DirectCast(thicknessColumn, Columns.MeasureValueColumnBase).Unit, New LengthUnit(DimensionalUnitName.Milli))
                     Return True
@@ -1105,7 +1102,7 @@ Public Class ToolPopulateMaterialTable
 
         Dim matLayerColumn As ColumnBase = ifcMaterialLayerSetRow.Table.Columns("IFC4:IfcMaterialLayerSet.MaterialLayers")
         Dim matLayerCell As Cell = ifcMaterialLayerSetRow.Cells(matLayerColumn.Key)
-        Dim thickness2 As Double
+        Dim layerThickness As Double
 
         If matLayerCell.HasNonEmptyValue Then
 
@@ -1117,8 +1114,8 @@ Public Class ToolPopulateMaterialTable
             Dim totalThickness As Double = 0
 
             For Each materialLayer As Row In matLayers.Rows(_modelView.Model)
-                If TryGetMaterialLayerThicknessInMM(materialLayer, thickness2) Then
-                    totalThickness = totalThickness + thickness2
+                If TryGetMaterialLayerThicknessInMM(materialLayer, layerThickness) Then
+                    totalThickness = totalThickness + layerThickness
                 End If
             Next
 
@@ -1237,8 +1234,8 @@ Public Class ToolPopulateMaterialTable
 
                 value = cell.Value
 
-                Dim valueInM2 As Double = UnitUtility.ConvertMeasureValue(value.Value, CType(colView.ModelColumn, MeasureValueColumn).Unit, New VolumeUnit(DimensionalUnitName.Default))
-                value = New MeasureValue(valueInM2)
+                Dim valueInM3 As Double = UnitUtility.ConvertMeasureValue(value.Value, CType(colView.ModelColumn, MeasureValueColumn).Unit, New VolumeUnit(DimensionalUnitName.Default))
+                value = New MeasureValue(valueInM3)
                 Return True
 
             End If
@@ -1267,8 +1264,8 @@ Public Class ToolPopulateMaterialTable
 
                 value = cell.Value
 
-                Dim valueInM2 As Double = UnitUtility.ConvertMeasureValue(value.Value, CType(colView.ModelColumn, MeasureValueColumn).Unit, New LengthUnit(DimensionalUnitName.Milli))
-                value = New MeasureValue(valueInM2)
+                Dim valueInMM As Double = UnitUtility.ConvertMeasureValue(value.Value, CType(colView.ModelColumn, MeasureValueColumn).Unit, New LengthUnit(DimensionalUnitName.Milli))
+                value = New MeasureValue(valueInMM)
                 Return True
 
             End If
@@ -1297,8 +1294,8 @@ Public Class ToolPopulateMaterialTable
 
                 value = cell.Value
 
-                Dim valueInM2 As Double = UnitUtility.ConvertMeasureValue(value.Value, CType(colView.ModelColumn, MeasureValueColumn).Unit, New LengthUnit(DimensionalUnitName.Milli))
-                value = New MeasureValue(valueInM2)
+                Dim valueInMM As Double = UnitUtility.ConvertMeasureValue(value.Value, CType(colView.ModelColumn, MeasureValueColumn).Unit, New LengthUnit(DimensionalUnitName.Milli))
+                value = New MeasureValue(valueInMM)
                 Return True
 
             End If
@@ -1365,8 +1362,8 @@ Public Class ToolPopulateMaterialTable
 
                 value = cell.Value
 
-                Dim valueInM2 As Double = UnitUtility.ConvertMeasureValue(value.Value, CType(colView.ModelColumn, MeasureValueColumn).Unit, New VolumeUnit(DimensionalUnitName.Default))
-                value = New MeasureValue(valueInM2)
+                Dim valueInM3 As Double = UnitUtility.ConvertMeasureValue(value.Value, CType(colView.ModelColumn, MeasureValueColumn).Unit, New VolumeUnit(DimensionalUnitName.Default))
+                value = New MeasureValue(valueInM3)
 
                 ' Solidity is only computed here, so a material row gets a solidity only when a
                 ' calculated (DC identity) volume was found for the instance.
@@ -1600,8 +1597,6 @@ Public Class ToolPopulateMaterialTable
         ' Compare Volume Against Bounding Box Volume and Write to Solidity.
         For Each actor As Actor3D In actors
 
-            aabb = New Datacubist.Simplebim.Developer.Core.DataCube.ReferenceGeometry.AxisAlignedBoundingBox()
-
             aabb = actor.AABB
 
             If aabb = Nothing Then
@@ -1634,7 +1629,7 @@ Public Class ToolPopulateMaterialTable
             ' that is more than 4 %. Example: volume 2 m³ in a 10 m³ box gives a ratio of 5, which
             ' is under 25, so 20 is written. Volume 0.2 m³ in a 10 m³ box gives 50, so nothing is
             ' written.
-            If boxVolume / volume < _solitidyThreshold Then
+            If boxVolume / volume < _solidityThreshold Then
                 matRow.Cells.Add(_matSolidity.Key, solidity)
             End If
         Next
@@ -1643,14 +1638,14 @@ Public Class ToolPopulateMaterialTable
 
     Private Function AABBVolume(AABB As Datacubist.Simplebim.Developer.Core.DataCube.ReferenceGeometry.AxisAlignedBoundingBox) As Double
 
-        Dim area As Double = 0
+        Dim width As Double = 0
         Dim length As Double = 0
         Dim height As Double = AABB.ZMax - AABB.ZMin
 
-        area = AABB.XMax - AABB.XMin
+        width = AABB.XMax - AABB.XMin
         length = AABB.YMax - AABB.YMin
 
-        Return height * area * length
+        Return height * width * length
 
     End Function
 
